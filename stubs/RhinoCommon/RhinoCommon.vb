@@ -16,7 +16,6 @@ End Namespace
 
 Namespace Global.Rhino.PlugIns
     Public Enum PlugInLoadTime
-        AtStartup
         WhenNeededIgnoreDockingBars
     End Enum
 
@@ -34,11 +33,7 @@ Namespace Global.Rhino.PlugIns
             End Get
         End Property
 
-        Public Overridable ReadOnly Property LoadTime As PlugInLoadTime
-            Get
-                Return PlugInLoadTime.AtStartup
-            End Get
-        End Property
+        Public MustOverride ReadOnly Property LoadTime As PlugInLoadTime
 
         Protected Overridable Function OnLoad(ByRef errorMessage As String) As LoadReturnCode
             Return LoadReturnCode.Success
