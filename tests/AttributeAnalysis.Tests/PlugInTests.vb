@@ -43,7 +43,7 @@ Public Class PlugInTests
     Public Sub UpdatesAreCheckedOnceAWeek()
         SetProduct(PlugInID(), PluginCommercialStatus.ReleaseCandidate, 12)
         Dim CommandLine As String = ""
-        Dim PlugInWithOldCheck As New AttributeAnalysisPlugIn With {.LastUpdateCheck = Date.Today.AddDays(-8)}
+        SelteRen.My.MySettings.Default.LastUpdateCheck = Date.Today.AddDays(-8)
         LoadPlugIn(CommandLine)
         Assert.Contains("Checking updates... No update of Attribute Analysis is found.", CommandLine)
         Assert.EndsWith("Load: Success", CommandLine)
