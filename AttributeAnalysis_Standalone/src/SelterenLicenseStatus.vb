@@ -1,5 +1,4 @@
 Option Explicit On
-Imports AttributeAnalysis_Standalone.SelteRen
 
 Namespace SelteRen
     Public Class SelterenLicenseStatus
