@@ -1,6 +1,3 @@
-Imports Newtonsoft
-Imports System.Runtime.CompilerServices
-
 <Serializable()>
 Public Class SelteRenOfflineLicense
 
@@ -181,7 +178,7 @@ Public Class SelterenLicenseStatus
 
     Public Overrides Function ToString() As String
         Dim ReturnString As String
-        If PluginStatus < 0 Then
+        If PluginStatus < PluginCommercialStatus.Unset Then
             ReturnString = String.Format("{0} is a {1}. Activation is not required until the status is changed to commercial", ProductName, PluginStatus.ToString())
         Else
             ReturnString = String.Format("Commercial license: {0}{1}Trial status: {2}", _CommercialActivationRslt.ToString, vbCrLf, _TrialStatus.ToString)
@@ -341,7 +338,7 @@ Public Class SelterenLicenseStatus
         End Property
 
         Public Overrides Function ToString() As String
-            Dim ReturnString As String = CStr(IIf(success, "Enabled", "Disabled"))
+            Dim ReturnString As String = If(success, "Enabled", "Disabled")
             If data IsNot Nothing AndAlso String.IsNullOrEmpty(data.Message) = False Then ReturnString &= " - " & data.Message
             If data IsNot Nothing AndAlso String.IsNullOrEmpty(data.Error) = False Then ReturnString &= " # " & data.Error
             Return ReturnString
